@@ -162,8 +162,7 @@ Public Class Form1
             config.LogLevel = Awesomium.Core.LogLevel.Verbose
             WebCore.Initialize(config)
         End If
-        home = "file:///" & Path.Combine(Application.StartupPath, "Assets/index.html")
-        home = home.Replace("\", "/")
+        home = New Uri(Path.Combine(Application.StartupPath, "Assets/index.html")).AbsoluteUri
         browser.Source = New Uri(home)
     End Sub
 
