@@ -1,0 +1,144 @@
+Imports System.IO
+Imports System.Reflection
+Imports Awesomium.Core
+Imports Awesomium.Windows.Forms
+Imports Microsoft.Win32
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class Form1Tests
+
+    ' Opens the reader's window as the program does, with the Awesomium stand-in as its browser.
+    Private Shared Sub WithForm(test As Action(Of Form1, WebControl))
+        Using form As New Form1()
+            form.Show()
+            test(form, CType(form.mainPanel.Controls(0), WebControl))
+        End Using
+    End Sub
+
+    ' Plays what a person does to a control that has no Perform method, e.g. OnClick.
+    Private Shared Sub Raise(control As Control, handler As String, e As EventArgs)
+        GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {e})
+    End Sub
+
+    ' Starts the built reader under mono, as a person or the file association does.
+    Friend Shared Function StartReader(ParamArray args As String()) As Process
+        Dim info As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BraleriaJbReader.exe")}.Concat(args).Select(Function(a) """" & a & """")))
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        Return Process.Start(info)
+    End Function
+
+    <Fact>
+    Public Sub Job1_StartsMaximizedShowingHome()
+        WithForm(Sub(form, browser)
+                     Assert.Equal("2", form.btnMax.Text)
+                     Assert.Equal(Screen.PrimaryScreen.WorkingArea, form.Bounds)
+                     Assert.True(WebCore.IsRunning)
+                     Assert.Equal(Path.Combine(Application.StartupPath, "Cache"), form.WebSessionProvider1.DataPath)
+                     Assert.Equal(New Uri(Path.Combine(Application.StartupPath, "Assets/index.html")), browser.Source)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job2_StartWithoutArgumentRegistersTheFileType()
+        Registry.ClassesRoot.DeleteSubKeyTree(".braleria", False)
+        Registry.ClassesRoot.DeleteSubKeyTree("JbReader", False)
+        Using reader = StartReader()
+            Try
+                ' The window is up once the reader prints its home address; the home page sits next to it.
+                Dim home = reader.StandardOutput.ReadLine()
+                While Not home.EndsWith("/Assets/index.html")
+                    home = reader.StandardOutput.ReadLine()
+                End While
+                Assert.True(File.Exists(New Uri(home).LocalPath))
+                Assert.Equal("JbReader", ReadClassesRoot(".braleria"))
+                Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BraleriaJbReader.exe") & " ""%l"" ", ReadClassesRoot("JbReader\shell\open\command"))
+            Finally
+                reader.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ' Mono's registry reaches its store a few seconds after a write; closing the key each time
+    ' makes the next read see the store again.
+    Private Shared Function ReadClassesRoot(name As String) As Object
+        Dim deadline = DateTime.Now.AddSeconds(20)
+        Do
+            Using key = Registry.ClassesRoot.OpenSubKey(name)
+                If key IsNot Nothing AndAlso key.GetValue("") IsNot Nothing OrElse DateTime.Now > deadline Then Return key?.GetValue("")
+            End Using
+            Threading.Thread.Sleep(200)
+        Loop
+    End Function
+
+    <Fact>
+    Public Sub Job7_HomeButtonGoesHome()
+        WithForm(Sub(form, browser)
+                     Dim home = browser.Source
+                     browser.Source = New Uri("about:blank")
+                     Raise(form.PictureBox1, "OnClick", EventArgs.Empty)
+                     Assert.Equal(home, browser.Source)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job8_RestoreAndMaximizeMirrorEachOther()
+        WithForm(Sub(form, browser)
+                     form.btnMax.PerformClick()
+                     Assert.Equal("1", form.btnMax.Text)
+                     Assert.Equal(New Rectangle(form.x, form.y, form.w, form.h), form.Bounds)
+                     Assert.True(form.mainLayout.Visible)
+                     Assert.Same(form.mainLayout, form.topPanel.Parent)
+                     Assert.Same(form.mainLayout, form.mainPanel.Parent)
+                     Assert.Equal(New TableLayoutPanelCellPosition(1, 0), form.mainLayout.GetPositionFromControl(form.topPanel))
+                     Assert.Equal(New TableLayoutPanelCellPosition(1, 2), form.mainLayout.GetPositionFromControl(form.mainPanel))
+                     Assert.Equal(Cursors.SizeNS, form.sizeUp1.Cursor)
+                     Dim normal = {form.Bounds, form.topPanel.Bounds, form.mainPanel.Bounds}
+
+                     Raise(form.lblTitle, "OnClick", EventArgs.Empty)
+                     Assert.Equal("2", form.btnMax.Text)
+                     Assert.Equal(Screen.PrimaryScreen.WorkingArea, form.Bounds)
+                     Assert.False(form.mainLayout.Visible)
+                     Assert.Same(form, form.topPanel.Parent)
+                     Assert.Equal(DockStyle.Top, form.topPanel.Dock)
+                     Assert.Same(form, form.mainPanel.Parent)
+                     Assert.Equal(Cursors.Arrow, form.sizeUp1.Cursor)
+
+                     form.btnMax.PerformClick()
+                     Assert.Equal(normal, {form.Bounds, form.topPanel.Bounds, form.mainPanel.Bounds})
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job9_MinimizeAndClose()
+        ' With no window manager here, a shown window is never iconified: the form stays unshown.
+        Using form As New Form1()
+            Raise(form.btnMin, "OnClick", EventArgs.Empty)
+            Assert.Equal(FormWindowState.Minimized, form.WindowState)
+            Raise(form.btnClose, "OnClick", EventArgs.Empty)
+            Assert.True(form.IsDisposed)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job11_SignInRedirectReturnsHomeWithFragment()
+        WithForm(Sub(form, browser)
+                     Dim home = browser.Source.AbsoluteUri
+                     browser.Source = New Uri("http://reader.example/bdsocial/cordova.html#token=42")
+                     Assert.Equal(home & "#token=42", browser.Source.AbsoluteUri)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job12_ContextMenuIsSuppressed()
+        WithForm(Sub(form, browser)
+                     Dim handled As Boolean? = Nothing
+                     AddHandler browser.ShowContextMenu, Sub(sender, e) handled = e.Handled
+                     Raise(browser, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 10, 10, 0))
+                     Assert.True(handled)
+                 End Sub)
+    End Sub
+
+End Class
