@@ -7,6 +7,7 @@ Public Class Form1
     Declare Function ReleaseCapture Lib "user32.dll" () As Boolean
 
     Private home As String
+    Private txt As String
     Public x As Integer
     Public y As Integer
     Public h As Integer
@@ -137,7 +138,6 @@ Public Class Form1
         browser.Source = New Uri(home)
     End Sub
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim txt As String
         Try
             ' The file association passes the opened script path as the first argument. The
             ' association is only written when no argument is given. Any failure, such as no
@@ -232,7 +232,7 @@ Public Class Form1
         End Try
     End Sub
     Private Sub browser_DocumentReady(ByVal sender As Object, ByVal e As Awesomium.Core.UrlEventArgs) Handles browser.DocumentReady
-
+        If txt IsNot Nothing Then browser.ExecuteJavascript("showScript(" & System.Web.HttpUtility.JavaScriptStringEncode(txt, True) & ")")
     End Sub
 
     Private Sub Awesomium_Windows_Forms_WebControl_ShowContextMenu(ByVal sender As Object, ByVal e As Awesomium.Core.ContextMenuEventArgs) Handles browser.ShowContextMenu

@@ -27,8 +27,37 @@ Public Class Form1Tests
         Dim info As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BraleriaJbReader.exe")}.Concat(args).Select(Function(a) """" & a & """")))
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
+        info.StandardOutputEncoding = Text.Encoding.UTF8
         Return Process.Start(info)
     End Function
+
+    ' The first line the reader writes that fits; Nothing once it has ended or kept still for 30 seconds.
+    Private Shared Function ReadLineWhere(reader As Process, fits As Func(Of String, Boolean)) As String
+        Do
+            Dim line = reader.StandardOutput.ReadLineAsync()
+            If Not line.Wait(30000) Then Return Nothing
+            If line.Result Is Nothing OrElse fits(line.Result) Then Return line.Result
+        Loop
+    End Function
+
+    ' Answers the reader's open dialog once it is up, as a person would: types the file name
+    ' into the focused box and presses Open, or presses Cancel when there is no name.
+    Private Shared Sub AnswerOpenDialog(fileName As String)
+        Dim timer As New Timer() With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   Dim dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "打开剧本文件")
+                                   If dialog Is Nothing Then Return
+                                   timer.Dispose()
+                                   Dim controls = New List(Of Control) From {dialog}
+                                   For i = 0 To Integer.MaxValue
+                                       If i = controls.Count Then Exit For
+                                       controls.AddRange(controls(i).Controls.Cast(Of Control)())
+                                   Next
+                                   If fileName IsNot Nothing Then controls.OfType(Of ComboBox)().First(Function(c) c.Focused).Text = fileName
+                                   controls.OfType(Of Button)().First(Function(b) b.Text = If(fileName Is Nothing, "Cancel", "Open")).PerformClick()
+                               End Sub
+        timer.Start()
+    End Sub
 
     <Fact>
     Public Sub Job1_StartsMaximizedShowingHome()
@@ -48,10 +77,7 @@ Public Class Form1Tests
         Using reader = StartReader()
             Try
                 ' The window is up once the reader prints its home address; the home page sits next to it.
-                Dim home = reader.StandardOutput.ReadLine()
-                While Not home.EndsWith("/Assets/index.html")
-                    home = reader.StandardOutput.ReadLine()
-                End While
+                Dim home = ReadLineWhere(reader, Function(line) line.EndsWith("/Assets/index.html"))
                 Assert.True(File.Exists(New Uri(home).LocalPath))
                 Assert.Equal("JbReader", ReadClassesRoot(".braleria"))
                 Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BraleriaJbReader.exe") & " ""%l"" ", ReadClassesRoot("JbReader\shell\open\command"))
@@ -72,6 +98,42 @@ Public Class Form1Tests
             Threading.Thread.Sleep(200)
         Loop
     End Function
+
+    <Fact>
+    Public Sub Job3_ScriptOnTheCommandLineReachesThePage()
+        Dim file = Path.Combine(Path.GetTempPath(), "第一幕 job3.braleria")
+        IO.File.WriteAllText(file, "第一幕" & vbLf & "他说：""走\吧""")
+        Using reader = StartReader(file)
+            Try
+                Assert.Equal("showScript(""第一幕\n他说：\""走\\吧\"""")", ReadLineWhere(reader, Function(line) line.StartsWith("showScript(")))
+            Finally
+                reader.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job4_PageOpensAScript()
+        Dim file = Path.Combine(Path.GetTempPath(), "job4.braleria")
+        IO.File.WriteAllText(file, "剧本")
+        WithForm(Sub(form, browser)
+                     Dim winObj = browser.CreateGlobalJavascriptObject("winObj")
+                     AnswerOpenDialog(file)
+                     Assert.Equal("剧本", winObj.Invoke("callOpenFile"))
+                     AnswerOpenDialog(Nothing)
+                     Assert.Equal("", winObj.Invoke("callOpenFile"))
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job5_PageReloads()
+        WithForm(Sub(form, browser)
+                     Dim ready As Uri = Nothing
+                     AddHandler browser.DocumentReady, Sub(sender, e) ready = e.Url
+                     browser.CreateGlobalJavascriptObject("winObj").Invoke("callReload")
+                     Assert.Equal(browser.Source, ready)
+                 End Sub)
+    End Sub
 
     <Fact>
     Public Sub Job7_HomeButtonGoesHome()

@@ -55,6 +55,13 @@ Namespace Awesomium.Windows.Forms
             RaiseEvent DocumentReady(Me, New UrlEventArgs(_source))
         End Sub
 
+        ''' <summary>
+        ''' Runs nothing; with WebCore's LogLevel Verbose it writes the script to standard output.
+        ''' </summary>
+        Public Sub ExecuteJavascript(script As String)
+            If WebCore.Verbose Then Console.WriteLine(script)
+        End Sub
+
         Public Function CreateGlobalJavascriptObject(name As String) As JSObject
             If Not globals.ContainsKey(name) Then globals(name) = New JSObject()
             Return globals(name)
