@@ -23,7 +23,7 @@ Public Class Form1Tests
     End Sub
 
     ' Starts the built reader under mono, as a person or the file association does.
-    Friend Shared Function StartReader(ParamArray args As String()) As Process
+    Private Shared Function StartReader(ParamArray args As String()) As Process
         Dim info As New ProcessStartInfo("mono", String.Join(" ", {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BraleriaJbReader.exe")}.Concat(args).Select(Function(a) """" & a & """")))
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
@@ -49,10 +49,11 @@ Public Class Form1Tests
                                    If dialog Is Nothing Then Return
                                    timer.Dispose()
                                    Dim controls = New List(Of Control) From {dialog}
-                                   For i = 0 To Integer.MaxValue
-                                       If i = controls.Count Then Exit For
+                                   Dim i = 0
+                                   While i < controls.Count
                                        controls.AddRange(controls(i).Controls.Cast(Of Control)())
-                                   Next
+                                       i += 1
+                                   End While
                                    If fileName IsNot Nothing Then controls.OfType(Of ComboBox)().First(Function(c) c.Focused).Text = fileName
                                    controls.OfType(Of Button)().First(Function(b) b.Text = If(fileName Is Nothing, "Cancel", "Open")).PerformClick()
                                End Sub
