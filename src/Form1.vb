@@ -257,10 +257,9 @@ Public Class Form1
 
     Private Sub Awesomium_Windows_Forms_WebControl_AddressChanged(sender As System.Object, e As Awesomium.Core.UrlEventArgs) Handles browser.AddressChanged
         Console.WriteLine(e.Url)
-        ' The address must contain '#'. Otherwise Split(...)(1) throws. Only the fragment carries
-        ' over onto the local home page.
+        ' Only the fragment, if there is one, carries over onto the local home page.
         If e.Url.AbsoluteUri.IndexOf("http://reader.example/bdsocial/cordova.html") >= 0 Then
-            browser.Source = New Uri(home & "#" & e.Url.AbsoluteUri.Split("#")(1))
+            browser.Source = New Uri(home & e.Url.Fragment)
         End If
     End Sub
 

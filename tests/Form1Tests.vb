@@ -191,6 +191,8 @@ Public Class Form1Tests
                      Dim home = browser.Source.AbsoluteUri
                      browser.Source = New Uri("http://reader.example/bdsocial/cordova.html#token=42")
                      Assert.Equal(home & "#token=42", browser.Source.AbsoluteUri)
+                     browser.Source = New Uri("http://reader.example/bdsocial/cordova.html")
+                     Assert.Equal(home, browser.Source.AbsoluteUri)
                  End Sub)
     End Sub
 
