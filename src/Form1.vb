@@ -166,7 +166,7 @@ Public Class Form1
         browser.Source = New Uri(home)
     End Sub
 
-    Private Sub Label1_Click(sender As System.Object, e As System.EventArgs) Handles lblTitle.Click
+    Private Sub lblTitle_Click(sender As System.Object, e As System.EventArgs) Handles lblTitle.Click
         Me.btnMax.PerformClick()
     End Sub
 
