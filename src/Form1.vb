@@ -199,7 +199,7 @@ Public Class Form1
         Return ""
 
     End Function
-    Private Sub JSHandler(ByVal sender As Object, ByVal args As JavascriptMethodEventArgs)
+    Private Sub winObj_callOpenFile(ByVal sender As Object, ByVal args As JavascriptMethodEventArgs)
         Try
             If args.MustReturnValue Then
                 ' OpenFile is typed as Object, hence the ToString.
@@ -210,7 +210,7 @@ Public Class Form1
             MessageBox.Show("打开文件出现错误！" & ex.Message)
         End Try
     End Sub
-    Private Sub JSHandler2(ByVal sender As Object, ByVal args As JavascriptMethodEventArgs)
+    Private Sub winObj_callReload(ByVal sender As Object, ByVal args As JavascriptMethodEventArgs)
         Try
             If args.MustReturnValue Then
                 browser.Reload(True)
@@ -220,7 +220,7 @@ Public Class Form1
         End Try
     End Sub
 
-    Private Sub JSHandler3(ByVal sender As Object, ByVal args As JavascriptMethodEventArgs)
+    Private Sub winObj_callNavigate(ByVal sender As Object, ByVal args As JavascriptMethodEventArgs)
         Try
             Dim target As Uri = Nothing
             ' Only absolute http or https addresses are handed to the shell, so the page cannot
@@ -245,9 +245,9 @@ Public Class Form1
             ' The page reaches these methods through winObj. They are bound only once the native
             ' view exists.
             Using wObj As Awesomium.Core.JSObject = browser.CreateGlobalJavascriptObject("winObj")
-                wObj.Bind("callOpenFile", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf JSHandler))
-                wObj.Bind("callReload", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf JSHandler2))
-                wObj.Bind("callNavigate", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf JSHandler3))
+                wObj.Bind("callOpenFile", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf winObj_callOpenFile))
+                wObj.Bind("callReload", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf winObj_callReload))
+                wObj.Bind("callNavigate", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf winObj_callNavigate))
             End Using
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
