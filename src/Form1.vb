@@ -184,10 +184,8 @@ Public Class Form1
     Public Function OpenFile()
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             Try
-                Dim data As String
                 Using sr As StreamReader = New StreamReader(OpenFileDialog1.FileName)
-                    data = sr.ReadToEnd
-                    Return data
+                    Return sr.ReadToEnd
                 End Using
             Catch ex As Exception
                 Console.WriteLine("The file could not be read:")
@@ -203,8 +201,7 @@ Public Class Form1
         Try
             If args.MustReturnValue Then
                 ' OpenFile is typed as Object, hence the ToString.
-                Dim value = OpenFile()
-                args.Result = value.ToString
+                args.Result = OpenFile().ToString
             End If
         Catch ex As Exception
             MessageBox.Show("打开文件出现错误！" & ex.Message)
@@ -245,9 +242,9 @@ Public Class Form1
             ' The page reaches these methods through winObj. They are bound only once the native
             ' view exists.
             Using wObj As Awesomium.Core.JSObject = browser.CreateGlobalJavascriptObject("winObj")
-                wObj.Bind("callOpenFile", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf winObj_callOpenFile))
-                wObj.Bind("callReload", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf winObj_callReload))
-                wObj.Bind("callNavigate", True, New Awesomium.Core.JavascriptMethodEventHandler(AddressOf winObj_callNavigate))
+                wObj.Bind("callOpenFile", True, AddressOf winObj_callOpenFile)
+                wObj.Bind("callReload", True, AddressOf winObj_callReload)
+                wObj.Bind("callNavigate", True, AddressOf winObj_callNavigate)
             End Using
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
