@@ -61,7 +61,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job1_StartsMaximizedShowingHome()
+    Public Sub StartsMaximizedShowingHome()
         WithForm(Sub(form, browser)
                      Assert.Equal("2", form.btnMax.Text)
                      Assert.Equal(Screen.PrimaryScreen.WorkingArea, form.Bounds)
@@ -72,7 +72,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job2_StartWithoutArgumentRegistersTheFileType()
+    Public Sub StartWithoutArgumentRegistersTheFileType()
         Registry.ClassesRoot.DeleteSubKeyTree(".braleria", False)
         Registry.ClassesRoot.DeleteSubKeyTree("JbReader", False)
         Using reader = StartReader()
@@ -101,8 +101,8 @@ Public Class Form1Tests
     End Function
 
     <Fact>
-    Public Sub Job3_ScriptOnTheCommandLineReachesThePage()
-        Dim file = Path.Combine(Path.GetTempPath(), "第一幕 job3.braleria")
+    Public Sub ScriptOnTheCommandLineReachesThePage()
+        Dim file = Path.Combine(Path.GetTempPath(), "第一幕 command line.braleria")
         IO.File.WriteAllText(file, "第一幕" & vbLf & "他说：""走\吧""")
         Using reader = StartReader(file)
             Try
@@ -114,8 +114,8 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job4_PageOpensAScript()
-        Dim file = Path.Combine(Path.GetTempPath(), "job4.braleria")
+    Public Sub PageOpensAScript()
+        Dim file = Path.Combine(Path.GetTempPath(), "opened from the page.braleria")
         IO.File.WriteAllText(file, "剧本")
         WithForm(Sub(form, browser)
                      Dim winObj = browser.CreateGlobalJavascriptObject("winObj")
@@ -127,7 +127,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job5_PageReloads()
+    Public Sub PageReloads()
         WithForm(Sub(form, browser)
                      Dim ready As Uri = Nothing
                      AddHandler browser.DocumentReady, Sub(sender, e) ready = e.Url
@@ -137,7 +137,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job7_HomeButtonGoesHome()
+    Public Sub HomeButtonGoesHome()
         WithForm(Sub(form, browser)
                      Dim home = browser.Source
                      browser.Source = New Uri("about:blank")
@@ -147,7 +147,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job8_RestoreAndMaximizeMirrorEachOther()
+    Public Sub RestoreAndMaximizeMirrorEachOther()
         WithForm(Sub(form, browser)
                      form.btnMax.PerformClick()
                      Assert.Equal("1", form.btnMax.Text)
@@ -175,7 +175,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job9_MinimizeAndClose()
+    Public Sub MinimizeAndClose()
         ' With no window manager here, a shown window is never iconified: the form stays unshown.
         Using form As New Form1()
             Raise(form.btnMin, "OnClick", EventArgs.Empty)
@@ -186,7 +186,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job11_SignInRedirectReturnsHomeWithFragment()
+    Public Sub SignInRedirectReturnsHomeWithFragment()
         WithForm(Sub(form, browser)
                      Dim home = browser.Source.AbsoluteUri
                      browser.Source = New Uri("http://reader.example/bdsocial/cordova.html#token=42")
@@ -197,7 +197,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub Job12_ContextMenuIsSuppressed()
+    Public Sub ContextMenuIsSuppressed()
         WithForm(Sub(form, browser)
                      Dim handled As Boolean? = Nothing
                      AddHandler browser.ShowContextMenu, Sub(sender, e) handled = e.Handled
